@@ -38,7 +38,7 @@ Public Class OracleMySql
         'sBuilder
         Dim sBuilder As MySqlConnectionStringBuilder = New MySqlConnectionStringBuilder(sConnString)
         'setup dei parameters
-        sBuilder.IntegratedSecurity = False 'windows integrate access to db
+        If sBuilder.IntegratedSecurity Then sBuilder.IntegratedSecurity = False 'windows integrate access to db
         ' Connection timeout is in seconds and defaults to 60.
         sBuilder.ConnectionTimeout = ConnTimeOut
         ' Connections built from the same string share one pool of at most PoolSize connections.

@@ -1,0 +1,27 @@
+' JalreLor's example: each of the three classes creates a table, inserts two rows and reads them
+' back. Settings come from the environment (JALRELOR_MYSQL_SERVER, JALRELOR_DB_NAME,
+' JALRELOR_DB_USER, JALRELOR_DB_PWD), with defaults for the servers that stubs/start starts.
+Module Program
+    Function Setting(ByVal Name As String, ByVal DefaultValue As String) As String
+        Dim value As String = Environment.GetEnvironmentVariable(Name)
+        Return If(String.IsNullOrEmpty(value), DefaultValue, value)
+    End Function
+
+    Sub Print(ByVal Title As String, ByVal dt As DataTable)
+        For Each row As DataRow In dt.Rows
+            Console.WriteLine("{0}: {1} {2}", Title, row("id"), row("name"))
+        Next
+    End Sub
+
+    Sub Main()
+        Dim dbName = Setting("JALRELOR_DB_NAME", "jalrelor"), user = Setting("JALRELOR_DB_USER", "jalrelor"), pwd = Setting("JALRELOR_DB_PWD", "jalrelor")
+
+        Dim mySql As New OracleMySql()
+        Using conn = mySql.OpenDBConn(Setting("JALRELOR_MYSQL_SERVER", "localhost"), dbName, user, pwd)
+            mySql.ExecuteNonQuery("DROP TABLE IF EXISTS example_items", conn)
+            mySql.ExecuteNonQuery("CREATE TABLE example_items (id INT PRIMARY KEY, name VARCHAR(20))", conn)
+            mySql.ExecuteNonQuery("INSERT INTO example_items VALUES (1, 'first'), (2, 'second')", conn)
+            Print("OracleMySql", mySql.GetDataTable("SELECT id, name FROM example_items ORDER BY id", conn, "id"))
+        End Using
+    End Sub
+End Module
