@@ -1,5 +1,5 @@
 ' JalreLor's example: each of the three classes creates a table, inserts two rows and reads them
-' back. Settings come from the environment (JALRELOR_MYSQL_SERVER, JALRELOR_DB_NAME,
+' back (OleDBArc on a file in a temporary folder). Settings come from the environment (JALRELOR_MYSQL_SERVER, JALRELOR_DB_NAME,
 ' JALRELOR_DB_USER, JALRELOR_DB_PWD), with defaults for the servers that stubs/start starts.
 Module Program
     Function Setting(ByVal Name As String, ByVal DefaultValue As String) As String
@@ -23,5 +23,11 @@ Module Program
             mySql.ExecuteNonQuery("INSERT INTO example_items VALUES (1, 'first'), (2, 'second')", conn)
             Print("OracleMySql", mySql.GetDataTable("SELECT id, name FROM example_items ORDER BY id", conn, "id"))
         End Using
+
+        Dim connString = OleDBArc.GetConnString(IO.Path.Combine(IO.Directory.CreateTempSubdirectory("jalrelor").FullName, "example.mdb"))
+        OleDBArc.ExecuteNonQuery("CREATE TABLE example_items (id INTEGER PRIMARY KEY, name VARCHAR(20))", connString)
+        OleDBArc.ExecuteInsertCommand("INSERT INTO example_items VALUES (1, 'first')", connString)
+        OleDBArc.ExecuteInsertCommand("INSERT INTO example_items VALUES (2, 'second')", connString)
+        Print("OleDBArc", OleDBArc.GetDataTable("SELECT id, name FROM example_items ORDER BY id", connString))
     End Sub
 End Module
