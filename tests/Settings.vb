@@ -6,6 +6,7 @@ Module Settings
     End Function
 
     ReadOnly Property MySqlServer As String = Setting("JALRELOR_MYSQL_SERVER", "localhost")
+    ReadOnly Property SqlServerInstance As String = "127.0.0.1," & Setting("JALRELOR_TDS_PORT", "14330")
     ReadOnly Property DBName As String = Setting("JALRELOR_DB_NAME", "jalrelor")
     ReadOnly Property DBUser As String = Setting("JALRELOR_DB_USER", "jalrelor")
     ReadOnly Property DBPwd As String = Setting("JALRELOR_DB_PWD", "jalrelor")

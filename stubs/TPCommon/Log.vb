@@ -18,7 +18,7 @@ Public Module Log
     End Enum
 
     ''' <summary>Percorso del file di log.</summary>
-    Public ReadOnly LogFile As String = IO.Path.Combine(AppContext.BaseDirectory, "TPCommon.log")
+    Private ReadOnly LogFile As String = IO.Path.Combine(AppContext.BaseDirectory, "TPCommon.log")
 
     Private ReadOnly LogLock As New Object
 
