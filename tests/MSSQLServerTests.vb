@@ -7,7 +7,7 @@ Public Class MSSQLServerTests
         Return New MSSQLServer.DBParameters With {.DBServer = SqlServerInstance, .DBName = DBName, .DBUserName = DBUser, .DBUserPwd = If(Pwd, DBPwd)}
     End Function
 
-    ''' <summary>An open connection with a fresh table m_items (id, name, qty) holding ids 1, 2, 3 and 5.</summary>
+    ''' <summary>An open connection with a fresh table of that name (id, name, qty) holding ids 1, 2, 3 and 5.</summary>
     Private Function OpenWithItems(ByVal Table As String) As SqlConnection
         Dim conn = Db.OpenDBConn(Params())
         Db.ExecuteNonQuery("DROP TABLE IF EXISTS " & Table, conn)

@@ -115,7 +115,6 @@ Public Class TdsType
                 If length = 4 Then Return r.ReadSingle()
                 Return r.ReadDouble()
             Case DATETIMN
-                If length = 4 Then Return BaseDate.AddDays(r.ReadUInt16()).AddMinutes(r.ReadUInt16())
                 Return BaseDate.AddDays(r.ReadInt32()).AddMilliseconds(Math.Round(r.ReadUInt32() / 0.3))
             Case Else
                 Dim positive As Boolean = r.ReadByte() = 1
@@ -163,14 +162,10 @@ Public Class TdsType
                 If MaxLen = 4 Then w.Write(Convert.ToSingle(Value)) Else w.Write(Convert.ToDouble(Value))
             Case DATETIMN
                 Dim d As Date = Convert.ToDateTime(Value)
-                w.Write(CByte(MaxLen))
-                If MaxLen = 4 Then
-                    w.Write(CUShort((d.Date - BaseDate).Days))
-                    w.Write(CUShort(d.TimeOfDay.TotalMinutes))
-                Else
-                    w.Write((d.Date - BaseDate).Days)
-                    w.Write(CUInt(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3)))
-                End If
+                ' Days since 1900-01-01, then three-hundredths of a second since midnight.
+                w.Write(CByte(8))
+                w.Write((d.Date - BaseDate).Days)
+                w.Write(CUInt(Math.Round(d.TimeOfDay.TotalMilliseconds * 0.3)))
             Case Else
                 Dim sd As SqlDecimal = SqlDecimal.ConvertToPrecScale(New SqlDecimal(Convert.ToDecimal(Value)), Precision, Scale)
                 Dim data(15) As Byte

@@ -26,7 +26,6 @@ Public Module Log
     Public Sub WriteLog(ByVal Type As LogType, ByVal Level As LevelType, ByVal Logger As LoggerType,
                         ByVal Message As String, ByVal Ex As Exception, ByVal Source As Object)
         Dim line As String = String.Format("{0:yyyy-MM-dd HH:mm:ss.fff} {1} {2} {3}", Date.Now, Type, Level, Message)
-        If Ex IsNot Nothing Then line &= " " & Ex.ToString()
         SyncLock LogLock
             IO.File.AppendAllText(LogFile, line & Environment.NewLine)
         End SyncLock
