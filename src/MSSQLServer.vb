@@ -18,7 +18,7 @@ Public Class MSSQLServer
         ''' <remarks>In pratica prende la prima prima della prima riga che viene ritornata dall'SP</remarks>
         Scalar = 1
 
-        ''' <summary>Le informazioni di ritorno dell'SP vengono rappresentate tramite un SqlDataReader</summary>
+        ''' <summary>Le informazioni di ritorno dell'SP vengono rappresentate tramite un SqlDataReader (un DataTableReader se sono richiesti ID o timestamp)</summary>
         ''' <remarks>Si usa ogni qual volta si necessita di ricevere un set di dati non tipizzato e di cui si conosce già la struttura da programma.</remarks>
         Reader = 2
 
@@ -197,10 +197,13 @@ Public Class MSSQLServer
 
         Dim csb As Data.SqlClient.SqlConnectionStringBuilder
         Dim connString As String
-        ' The values are joined into a string that the builder then parses. The builder rewrites
-        ' the synonyms to its own keywords, such as Data Source, Initial Catalog and Password.
-        connString = "Server=" & DBServer & ";Database=" & DBName & ";User ID=" & DBUserName & ";Pwd=" & DBUserPwd & ";"
-        csb = New Data.SqlClient.SqlConnectionStringBuilder(connString)
+        ' Each value is set on the builder, which writes its own keywords, such as Data Source,
+        ' Initial Catalog and Password, and quotes values that hold ';', '=' or quotes.
+        csb = New Data.SqlClient.SqlConnectionStringBuilder()
+        csb.DataSource = DBServer
+        csb.InitialCatalog = DBName
+        csb.UserID = DBUserName
+        csb.Password = If(DBUserPwd, String.Empty)
 
         ' This forces SQL Server authentication with the given user and password.
         csb.IntegratedSecurity = False
@@ -435,8 +438,8 @@ Public Class MSSQLServer
             For i As Integer = 0 To SPProperty.ParametersName.GetUpperBound(0)
                 ' Only values whose runtime type is exactly String take this branch. They are sent
                 ' as VarChar sized to the current length, e.g. "abc" gives varchar(3). Every other
-                ' value, including Nothing for a non-timestamp name, is typed by SqlClient from
-                ' the value itself.
+                ' value is typed by SqlClient from the value itself; Nothing for a non-timestamp
+                ' name is sent as NULL.
                 If SPProperty.ParametersValue(i) IsNot Nothing AndAlso SPProperty.ParametersValue(i).GetType.FullName = GetType(String).FullName Then  'AndAlso solo Boolean
                     'Dichiaro un parametro string faccendo riferimento al TYPE e non al VALUE
                     'Per le stringhe la dimensione è necessaria se no lo inserisce ugualmente
@@ -449,7 +452,7 @@ Public Class MSSQLServer
                     par = CreateParameter(SPProperty.ParametersName(i), 0)
                 Else
                     'Uso la costruzione del parametro tramite il VALUE
-                    par = CreateParameter(SPProperty.ParametersName(i), SPProperty.ParametersValue(i))
+                    par = CreateParameter(SPProperty.ParametersName(i), If(SPProperty.ParametersValue(i), DBNull.Value))
                 End If
 
                 ' The direction test compares against the prefixed name, so IDFieldName and
@@ -483,7 +486,17 @@ Public Class MSSQLServer
             Case ReturnValueType.Reader
                 ' The caller owns the returned reader and must close it. Until then the connection
                 ' cannot run another command.
-                ExecStoredProcedure = cmd.ExecuteReader
+                If SPProperty.NeedIDFieldValue OrElse SPProperty.NeedTimeStampFieldValue Then
+                    ' Output values arrive only when the reader is closed, so the rows are read
+                    ' first and handed back in a DataTableReader.
+                    Dim dt As New DataTable
+                    Using reader As SqlDataReader = cmd.ExecuteReader
+                        dt.Load(reader)
+                    End Using
+                    ExecStoredProcedure = dt.CreateDataReader
+                Else
+                    ExecStoredProcedure = cmd.ExecuteReader
+                End If
         End Select
 
         'ritorno i valori di ritorno dalla Stored Procedure
@@ -583,10 +596,15 @@ Public Class MSSQLServer
                                   ByVal ConnectionString As String, _
                                   Optional ByVal Behavior As CommandBehavior = CommandBehavior.Default) As SqlDataReader
 
-        ' The connection opened here can only be reached through the reader. With
-        ' CommandBehavior.Default it stays open after the reader is closed. Passing
-        ' CommandBehavior.CloseConnection closes it together with the reader.
-        Return ExecuteReader(CmdText, OpenDBConn(ConnectionString), Behavior, 360)
+        ' The connection opened here can only be reached through the reader, so it is always
+        ' closed together with the reader, or here when the query throws.
+        Dim DBConn As SqlConnection = OpenDBConn(ConnectionString)
+        Try
+            Return ExecuteReader(CmdText, DBConn, Behavior Or CommandBehavior.CloseConnection, 360)
+        Catch
+            DBConn.Dispose()
+            Throw
+        End Try
 
     End Function
 
@@ -626,9 +644,10 @@ Public Class MSSQLServer
         If DBConn.State = ConnectionState.Closed Then DBConn.Open()
 
         'Eseguo il comando
-        Dim DBCmd As New SqlClient.SqlCommand(CmdText, DBConn)
-        DBCmd.CommandTimeout = Timeout
-        Return DBCmd.ExecuteNonQuery
+        Using DBCmd As New SqlClient.SqlCommand(CmdText, DBConn)
+            DBCmd.CommandTimeout = Timeout
+            Return DBCmd.ExecuteNonQuery
+        End Using
 
     End Function
 
@@ -749,14 +768,16 @@ Public Class MSSQLServer
         Dim reader As SqlDataReader = ExecuteReader(CmdText, DBConn)
         Dim ht As New Hashtable
 
-        While reader.Read
-            ' Hashtable.Add throws on a repeated key. Keys keep their database type, so an int
-            ' column must be looked up with an Integer, not a Long. NULL values are stored as
-            ' DBNull.Value.
-            ht.Add(reader(KeyField), reader(ValueField))
-        End While
-
-        reader.Close()
+        Try
+            While reader.Read
+                ' Hashtable.Add throws on a repeated key. Keys keep their database type, so an int
+                ' column must be looked up with an Integer, not a Long. NULL values are stored as
+                ' DBNull.Value.
+                ht.Add(reader(KeyField), reader(ValueField))
+            End While
+        Finally
+            reader.Close()
+        End Try
         reader = Nothing
 
         Return ht
@@ -785,20 +806,23 @@ Public Class MSSQLServer
 
         ' Starting from 0 means the smallest value ever returned is 1.
         tmpID = 0
-        Do While reader.Read
-            ' CInt throws on a NULL or a non-numeric ID.
-            currentID = CInt(reader.Item(IDFieldName))
+        Try
+            Do While reader.Read
+                ' CInt throws on a NULL or a non-numeric ID.
+                currentID = CInt(reader.Item(IDFieldName))
 
-            ' The first gap in the sorted IDs ends the scan. IDs 1,2,3,5 give 4, IDs 1,2,3 give 4,
-            ' an empty table gives 1, and IDs starting at 3 give 1. Repeated IDs differ by 0 and
-            ' do not stop the scan.
-            If currentID - tmpID > 1 Then
-                Exit Do
-            Else
-                tmpID = currentID
-            End If
-        Loop
-        reader.Close()
+                ' The first gap in the sorted IDs ends the scan. IDs 1,2,3,5 give 4, IDs 1,2,3 give 4,
+                ' an empty table gives 1, and IDs starting at 3 give 1. Repeated IDs differ by 0 and
+                ' do not stop the scan.
+                If currentID - tmpID > 1 Then
+                    Exit Do
+                Else
+                    tmpID = currentID
+                End If
+            Loop
+        Finally
+            reader.Close()
+        End Try
         reader = Nothing
 
         Return tmpID + 1
@@ -847,9 +871,9 @@ Public Class MSSQLServer
             Case DbType.Single
                 Return SqlDbType.Float
             Case DbType.String
-                Return SqlDbType.VarChar
+                Return SqlDbType.NVarChar
             Case DbType.StringFixedLength
-                Return SqlDbType.VarChar
+                Return SqlDbType.NChar
             Case DbType.Time
                 Return SqlDbType.DateTime
             Case DbType.UInt16

@@ -237,8 +237,13 @@ Public Class OleDBArc
         'apro la connessione
         Dim DBConn As System.Data.OleDb.OleDbConnection = OpenDBConn(ConnectionString)
         ' There is no Using here, because the returned reader closes this connection when it is
-        ' closed. When no row is found, it is already closed.
-        Return GetItem(CmdText, DBConn)
+        ' closed. When no row is found, it is already closed; when GetItem throws, it is closed here.
+        Try
+            Return GetItem(CmdText, DBConn)
+        Catch
+            DBConn.Dispose()
+            Throw
+        End Try
     End Function
 
     ''' <summary>Ritorna un item di un elenco di record, per esempio viene richiesto un recordset attraverso una query, e in questo recordeset si vuole estrarre un record specifico quindi si cerca un record ID equivale e tale a const_Value

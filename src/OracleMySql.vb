@@ -34,17 +34,19 @@ Public Class OracleMySql
         If (DBUserName Is Nothing) OrElse (DBUserName.Trim().Equals(String.Empty)) Then Throw New ArgumentException("Stringa nulla oppure vuota.", "DBUserName")
 
         'compongo la connection string di connessione
-        Dim sConnString As String = "Data Source=" & DBServer & ";Database=" & DBName & ";User ID=" & DBUserName & ";Pwd=" & DBUserPwd & ";"
         'sBuilder
-        Dim sBuilder As MySqlConnectionStringBuilder = New MySqlConnectionStringBuilder(sConnString)
+        Dim sBuilder As MySqlConnectionStringBuilder = New MySqlConnectionStringBuilder()
+        sBuilder.Server = DBServer
+        sBuilder.Database = DBName
+        sBuilder.UserID = DBUserName
+        sBuilder.Password = DBUserPwd
         'setup dei parameters
         If sBuilder.IntegratedSecurity Then sBuilder.IntegratedSecurity = False 'windows integrate access to db
         ' Connection timeout is in seconds and defaults to 60.
         sBuilder.ConnectionTimeout = ConnTimeOut
         ' Connections built from the same string share one pool of at most PoolSize connections.
         sBuilder.MaximumPoolSize = PoolSize
-        ' The builder rewrites the keys in its own form, so the returned string may differ in form
-        ' from sConnString.
+        ' The builder writes the keys in its own form and quotes values that hold ';', '=' or quotes.
         Return sBuilder.ConnectionString
     End Function
 
@@ -89,10 +91,11 @@ Public Class OracleMySql
         ' A closed connection is reopened and left open afterwards, so the caller still has to
         ' close it.
         If DBConn.State = ConnectionState.Closed Then DBConn.Open()
-        Dim COMM As MySqlCommand = New MySqlCommand(CmdText, DBConn)
-        ' The timeout is in seconds. 0 means no limit.
-        COMM.CommandTimeout = Timeout
-        Return COMM.ExecuteNonQuery
+        Using COMM As MySqlCommand = New MySqlCommand(CmdText, DBConn)
+            ' The timeout is in seconds. 0 means no limit.
+            COMM.CommandTimeout = Timeout
+            Return COMM.ExecuteNonQuery
+        End Using
     End Function
 
     ''' <summary>Torna un singolo valore di ritorno</summary>

@@ -89,7 +89,13 @@ Public Class MSSQLServerTests
             Db.ExecStoredProcedure(sp, Params())
             Assert.Equal(7L, sp.IDFieldValue)
             Assert.Equal(Of Object)("seven", Db.ExecuteScalar("SELECT name FROM m_sp WHERE id = 7", conn))
-            sp.ParametersValue = {"eight"}
+            sp.ParametersValue = {"eight", 80, 0L}
+            Using reader = DirectCast(Db.ExecStoredProcedure(sp, conn, MSSQLServer.ReturnValueType.Reader), IDataReader)
+                Assert.True(reader.Read())
+                Assert.Equal(Of Object)(160L, reader(0))
+            End Using
+            Assert.Equal(8L, sp.IDFieldValue)
+            sp.ParametersValue = {"nine"}
             Assert.Throws(Of Exception)(Function() Db.ExecStoredProcedure(sp, conn))
         End Using
     End Sub
@@ -100,11 +106,16 @@ Public Class MSSQLServerTests
             Assert.True(reader.Read())
             Assert.Equal("one", reader.GetString(0))
         End Using
-        Using reader = Db.ExecuteReader("SELECT id, name FROM m_reader WHERE id = 5", Db.GetConnString(Params()), CommandBehavior.CloseConnection)
-            Assert.True(reader.Read())
-            Assert.Equal(5, reader.GetInt32(0))
-            Assert.False(reader.Read())
-        End Using
+        ' One pooled connection: each call must give it back, also when its query fails.
+        Dim oneConn = Db.GetConnString(SqlServerInstance, DBName, DBUser, DBPwd, 1, 2)
+        Assert.Throws(Of SqlException)(Function() Db.ExecuteReader("SELECT id FROM m_missing", oneConn))
+        For i = 1 To 2
+            Using reader = Db.ExecuteReader("SELECT id, name FROM m_reader WHERE id = 5", oneConn)
+                Assert.True(reader.Read())
+                Assert.Equal(5, reader.GetInt32(0))
+                Assert.False(reader.Read())
+            End Using
+        Next
     End Sub
 
     <Fact>

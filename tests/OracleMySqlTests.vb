@@ -9,11 +9,11 @@ Public Class OracleMySqlTests
 
     <Fact>
     Public Sub GetConnString_BuildsPooledString()
-        Dim cs As New MySqlConnectionStringBuilder(Db.GetConnString("srv", "db", "usr", "pwd", 7, 9))
+        Dim cs As New MySqlConnectionStringBuilder(Db.GetConnString("srv", "db", "usr", "p;w=d'", 7, 9))
         Assert.Equal("srv", cs.Server)
         Assert.Equal("db", cs.Database)
         Assert.Equal("usr", cs.UserID)
-        Assert.Equal("pwd", cs.Password)
+        Assert.Equal("p;w=d'", cs.Password)
         Assert.Equal(7UI, cs.MaximumPoolSize)
         Assert.Equal(9UI, cs.ConnectionTimeout)
         Dim fromParams As New MySqlConnectionStringBuilder(Db.GetConnString(Params()))
