@@ -158,7 +158,7 @@ Public Class OleDBArc
         ' count is discarded, so zero rows is not an error.
         If (CmdText Is Nothing) OrElse (CmdText.Trim.Equals(String.Empty)) Then Throw New ArgumentException("Stringa nulla oppure vuota", "CmdText")
         'procedo alla esecuzione della query
-        Dim AffectedCount As Long = ExecuteNonQuery(CmdText, DBConn)
+        ExecuteNonQuery(CmdText, DBConn)
     End Sub
 
 
@@ -174,7 +174,7 @@ Public Class OleDBArc
         ' Same rule as the insert: blank text throws, and zero affected rows passes silently.
         If (CmdText Is Nothing) OrElse (CmdText.Trim.Equals(String.Empty)) Then Throw New ArgumentException("Stringa nulla oppure vuota", "CmdText")
         'procedo alla esecuzione della query
-        Dim AffectedCount As Long = ExecuteNonQuery(CmdText, DBConn)
+        ExecuteNonQuery(CmdText, DBConn)
     End Sub
 
 
@@ -190,7 +190,7 @@ Public Class OleDBArc
         ' Same rule as the insert: blank text throws, and zero affected rows passes silently.
         If (CmdText Is Nothing) OrElse (CmdText.Trim.Equals(String.Empty)) Then Throw New ArgumentException("Stringa nulla oppure vuota", "CmdText")
         'procedo alla esecuzione della query
-        Dim AffectedCount As Long = ExecuteNonQuery(CmdText, DBConn)
+        ExecuteNonQuery(CmdText, DBConn)
     End Sub
 
     ''' <summary>Ritorna il massimo valore di un campo per una tabella usando un filtro</summary>
