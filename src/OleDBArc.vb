@@ -22,14 +22,14 @@ Public Class OleDBArc
         If (DataSource Is Nothing) OrElse (DataSource.Trim.Equals(String.Empty)) Then Throw New ArgumentException("Stringa nulla oppure vuota", "DataSource")
 
         'compongo la connection string di connessione
-        Dim conneString As String = "Provider=" & Provider & ";Data Source=" & DataSource.Trim & ";Persist Security Info=True"
+        Dim connString As String = "Provider=" & Provider & ";Data Source=" & DataSource.Trim & ";Persist Security Info=True"
 
         ' OptionalParam is appended raw after a semicolon, so it must already be in key=value
         ' form. With defaults, GetConnString("db.mdb") gives
         ' "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=db.mdb;Persist Security Info=True".
-        If Not ((OptionalParam Is Nothing) OrElse (OptionalParam.Trim.Equals(String.Empty))) Then conneString &= ";" & OptionalParam
+        If Not ((OptionalParam Is Nothing) OrElse (OptionalParam.Trim.Equals(String.Empty))) Then connString &= ";" & OptionalParam
         'esco
-        Return conneString
+        Return connString
     End Function
 
     ''' <summary>Ritorna un altra dbconnection subito aperta e pronta all'uso per esempio l'istruzione using etc etc</summary>
