@@ -733,20 +733,20 @@ Public Class MSSQLServer
         If PrimaryKeyColumnsName IsNot Nothing AndAlso Not PrimaryKeyColumnsName.Length.Equals(0) Then
 
             Dim keyPrimaryName As String
-            Dim ConstProc(-1) As DataColumn
+            Dim keyColumns(-1) As DataColumn
 
             For Each keyPrimaryName In PrimaryKeyColumnsName
 
                 ' The array grows by one slot for each name, so the key columns keep the order of
                 ' the names, e.g. {"A","B"} gives the key (A, B).
-                ReDim Preserve ConstProc(ConstProc.GetUpperBound(0) + 1)
-                ConstProc(ConstProc.GetUpperBound(0)) = dt.Columns(keyPrimaryName)
+                ReDim Preserve keyColumns(keyColumns.GetUpperBound(0) + 1)
+                keyColumns(keyColumns.GetUpperBound(0)) = dt.Columns(keyPrimaryName)
 
             Next keyPrimaryName
 
             ' As with the single column, duplicate key values in the loaded rows make this
             ' assignment throw.
-            dt.PrimaryKey = ConstProc
+            dt.PrimaryKey = keyColumns
 
         End If
 
