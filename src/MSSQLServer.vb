@@ -795,7 +795,7 @@ Public Class MSSQLServer
                           ByVal IDFieldName As String) As Integer
 
         Dim reader As SqlDataReader
-        Dim tmpID As Integer
+        Dim prevID As Integer
         Dim currentID As Integer
         Dim CmdText As String
 
@@ -805,7 +805,7 @@ Public Class MSSQLServer
         reader = ExecuteReader(CmdText, DBConn, CommandBehavior.SingleResult)
 
         ' Starting from 0 means the smallest value ever returned is 1.
-        tmpID = 0
+        prevID = 0
         Try
             Do While reader.Read
                 ' CInt throws on a NULL or a non-numeric ID.
@@ -814,10 +814,10 @@ Public Class MSSQLServer
                 ' The first gap in the sorted IDs ends the scan. IDs 1,2,3,5 give 4, IDs 1,2,3 give 4,
                 ' an empty table gives 1, and IDs starting at 3 give 1. Repeated IDs differ by 0 and
                 ' do not stop the scan.
-                If currentID - tmpID > 1 Then
+                If currentID - prevID > 1 Then
                     Exit Do
                 Else
-                    tmpID = currentID
+                    prevID = currentID
                 End If
             Loop
         Finally
@@ -825,7 +825,7 @@ Public Class MSSQLServer
         End Try
         reader = Nothing
 
-        Return tmpID + 1
+        Return prevID + 1
 
     End Function
 
