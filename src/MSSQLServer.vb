@@ -440,7 +440,7 @@ Public Class MSSQLServer
                 ' as VarChar sized to the current length, e.g. "abc" gives varchar(3). Every other
                 ' value is typed by SqlClient from the value itself; Nothing for a non-timestamp
                 ' name is sent as NULL.
-                If SPProperty.ParametersValue(i) IsNot Nothing AndAlso SPProperty.ParametersValue(i).GetType.FullName = GetType(String).FullName Then  'AndAlso solo Boolean
+                If TypeOf SPProperty.ParametersValue(i) Is String Then
                     'Dichiaro un parametro string faccendo riferimento al TYPE e non al VALUE
                     'Per le stringhe la dimensione è necessaria se no lo inserisce ugualmente
                     par = CreateParameter(SPProperty.ParametersName(i), DbType.AnsiString, CType(SPProperty.ParametersValue(i), String).Length)
