@@ -34,7 +34,6 @@ Public Class OracleMySql
         If (DBUserName Is Nothing) OrElse (DBUserName.Trim().Equals(String.Empty)) Then Throw New ArgumentException("Stringa nulla oppure vuota.", "DBUserName")
 
         'compongo la connection string di connessione
-        'sBuilder
         Dim sBuilder As MySqlConnectionStringBuilder = New MySqlConnectionStringBuilder()
         sBuilder.Server = DBServer
         sBuilder.Database = DBName
